@@ -176,7 +176,8 @@ Friend Class LicenseController
     Public Shared Function GetLicense() As LicenseInfo
         SyncLock TrialLicenseProvider.SyncRoot
 
-            ' This class never sets either flag, so every call validates again.
+            ' Validate sets these flags, so only the first call validates; later calls return
+            ' what that check found.
             If Not _isEvaluated AndAlso Not _isLocked Then
                 Dim MainLic As New TrialLicenseProvider
                 MainLic.Validate(LicenseManager.CurrentContext, GetType(LicenseController), Nothing, True, False, False, False, "", "", Nothing, False, False, False)

@@ -7,7 +7,7 @@ Namespace Licensing
         ''' <summary>
         ''' Guards CachedLicenseKey and CachedLicenseKeyAlt during key building.
         ''' </summary>
-        Friend Shared LockObject As Object  'object used to lock the static variables.
+        Friend Shared LockObject As New Object  'object used to lock the static variables.
         Private Shared CachedBasePath As String
 
         ''' <summary>
@@ -115,6 +115,7 @@ Namespace Licensing
         ''' </summary>
         Friend Shared Sub ReportError(es As String)
             'we are unable to show the message using any interactive method.
+            Console.Error.WriteLine(es)
         End Sub
 
         ''' <summary>
@@ -296,7 +297,7 @@ Namespace Licensing
             If GetKeyMode() = CryptoFactory.ResourceLookup.GetString(2158) Then
                 Return BuildAlternateLicenseKey(ifr, csr, etdr, dur, sfwd, hotf, True)
             Else
-                Return BuildDefaultLicenseKey(ifr, csr, etdr, dur, sfwd, hotf, True)
+                Return BuildLicenseKey(ifr, csr, etdr, dur, sfwd, hotf, True)
             End If
 
         End Function

@@ -132,7 +132,7 @@ Partial Friend Class TrialLicenseProvider
                             remaining = _policy.TimeoutSeconds - _state.MajorVersion
                             If remaining < 0 Then remaining = 0
                             message = _policy.ValidationUrl
-                            message = message.Replace(TrialLicenseProvider.SettingKeys.SettingKeyUses, _state.MajorVersion.ToString())
+                            message = message.Replace(TrialLicenseProvider.SettingKeys.SettingKey25, _state.MajorVersion.ToString())
                             message = message.Replace(TrialLicenseProvider.SettingKeys.SettingKey26, _policy.TimeoutSeconds.ToString())
                             message = message.Replace(TrialLicenseProvider.SettingKeys.SettingKey17, remaining.ToString())
                             If _policy.AllowDiagnostics Then
@@ -158,7 +158,7 @@ Partial Friend Class TrialLicenseProvider
     <LicenseProvider(GetType(TrialLicenseProvider))>
     Private Class LicenseValidator
         Private Sub ValidateLicense()
-            LicenseManager.Validate(Type.GetTypeFromHandle(TokenTables.TypeHandles.GetTypeHandle(33554452)))
+            LicenseManager.Validate(Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)))
         End Sub
     End Class
     Private Class ProductLicense

@@ -26,17 +26,17 @@ Partial Friend Class TrialLicenseProvider
     Private Shared CachedLicenseKey As String
     Private Shared CachedLicenseKeyAlt As String
     Private Shared _productEdition As String
-    Private Shared _productContact As String
+    Private Shared _productContact As String = ""
     Private Shared _licenseChecked As Boolean
     Private Shared _pollingStarted As Boolean
-    Private Shared _syncLock As Object
+    Private Shared _syncLock As New Object
     Private Shared _exitHandled As Boolean
     Friend Shared _timerEnabled As Boolean
     Friend Shared _timerDueTime As Integer
     Private Shared _defaultContact As String
     Private Shared _overrideContact As String
     Private Shared _storedContact As String
-    Private _bitMask As UInteger
+    Private _bitMask As UInteger = 1UI
 
     ''' <summary>
     ''' Prefers the assembly path reported by the design-time type resolver, so a host that loads
@@ -342,7 +342,7 @@ Partial Friend Class TrialLicenseProvider
                 nonceGenerator.GetBytes(truenonce)
             End Using
             Dim nonceValue = BitConverter.ToUInt64(truenonce, 0)
-            Dim tagBytes = Text.Encoding.Unicode.GetBytes(BuildProductKey(True, True, True, True, True, True, True))
+            Dim tagBytes = Text.Encoding.Unicode.GetBytes(BuildLicenseKey(True, True, True, True, True, True, True))
             Dim keyTag = GetKeyTag()
 
             ' The built product key is replaced by GetKeyTag only when that tag is non-empty and
@@ -472,7 +472,7 @@ Partial Friend Class TrialLicenseProvider
                 nonceGenerator.GetBytes(truenonce)
             End Using
             Dim nonceValue = BitConverter.ToUInt64(truenonce, 0)
-            Dim tagBytes = Text.Encoding.Unicode.GetBytes(BuildProductKey(True, True, True, True, True, True, True))
+            Dim tagBytes = Text.Encoding.Unicode.GetBytes(BuildLicenseKey(True, True, True, True, True, True, True))
             Dim keyTag = GetKeyTag()
 
             If keyTag IsNot Nothing AndAlso keyTag.Length > 0 AndAlso keyTag <> CryptoFactory.ResourceLookup.GetString(632) Then tagBytes = Text.Encoding.Unicode.GetBytes(keyTag)
@@ -516,7 +516,7 @@ Partial Friend Class TrialLicenseProvider
 
             ' The online reply is not decrypted; only the server signature is checked before it is
             ' parsed like the offline reply.
-            If TrialLicenseProvider.LicenseOptions.VerifyServerSignature(aryReturn) Then
+            If messageOptions.VerifySignature(aryReturn) Then
                 Dim resultStream = New IO.MemoryStream(aryReturn)
                 Dim resultR = New IO.BinaryReader(resultStream)
                 resultStream.Position = 0
@@ -596,9 +596,9 @@ Partial Friend Class TrialLicenseProvider
                 LoadLicenseState(license2, Nothing, testing)
 
                 ' All three loads fill the same state object, in this order.
-                LoadTypeLicenseState(license2, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), testing)
+                LoadLicenseState(license2, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), testing)
 
-                LoadSharedLicenseState(license2, Nothing, testing)
+                LoadLicenseState(license2, Nothing, testing)
 
                 If Not onclosing AndAlso license2 IsNot Nothing AndAlso license2.Company IsNot Nothing AndAlso license2.Company.Length > 0 Then
                     Dim company As String = license2.Company
@@ -623,7 +623,7 @@ Partial Friend Class TrialLicenseProvider
             If Not time_to_initialize Then
                 CachedLicenseKey = BuildLicenseKey(True, True, True, True, True, True, False)
                 CachedLicenseKeyAlt = BuildAlternateLicenseKey(True, True, True, True, True, True, False)
-                _productEdition = BuildProductKey(True, True, True, True, True, True, False)
+                _productEdition = BuildLicenseKey(True, True, True, True, True, True, False)
 
                 ' Contact priority is override, then stored, then default; if all are empty, the
                 ' previous value stays.
@@ -643,7 +643,7 @@ Partial Friend Class TrialLicenseProvider
                 ' for the values to be read back next time.
                 license2.Company = CachedLicenseKey & CryptoFactory.ResourceLookup.GetString(686) & CachedLicenseKeyAlt & CryptoFactory.ResourceLookup.GetString(686) & _productEdition
                 license2.Email = Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(_productContact))
-                SaveLicenseState(license2, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), False, testing)
+                SaveState(license2, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), False, testing)
             End If
 
             ' The lock keeps concurrent callers from starting polling twice.

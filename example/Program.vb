@@ -1,0 +1,68 @@
+Imports System.ComponentModel
+Imports Activation
+Imports LicenseRuntime
+Imports Licensing
+
+''' <summary>
+''' The host program: the runtime is compiled into it, and each verb runs one job.
+''' </summary>
+Module Program
+
+    Function Main(ByVal args As String()) As Integer
+        Dim verb As String = If(args.Length > 0, args(0), "status")
+        AddHandler LicenseController.Initialized, Sub() Console.WriteLine("Event: Initialized")
+        AddHandler LicenseController.Validated, Sub() Console.WriteLine("Event: Validated")
+        AddHandler LicenseController.Lapsed, Sub() Console.WriteLine("Event: Lapsed")
+        AddHandler LicenseController.Revoked, Sub() Console.WriteLine("Event: Revoked")
+        AddHandler LicenseController.ConnectionOpened, Sub(id) Console.WriteLine("Event: ConnectionOpened " & id)
+        AddHandler LicenseController.ConnectionClosed, Sub(id) Console.WriteLine("Event: ConnectionClosed " & id)
+        Select Case verb
+            Case "status"
+                PrintStatus()
+            Case "code"
+                If args.Length = 7 Then
+                    Console.WriteLine("Code: " & ActivationHelper.ActivateWithFlags(args(1) = "1", args(2) = "1", args(3) = "1", args(4) = "1", args(5) = "1", args(6) = "1"))
+                Else
+                    Console.WriteLine("Code: " & ActivationHelper.ActivateAndGetResult())
+                End If
+            Case "activate"
+                Console.WriteLine("Activated: " & ActivationHelper.TryActivate(args(1)).ToString())
+            Case "register"
+                LicenseController.RegisterLicenseKey(args(1))
+                PrintStatus()
+            Case "store"
+                LicenseController.ActivateLicenseKey(args(1))
+                Dim stored As Byte() = LicenseController.GetLicenseBytes()
+                Console.WriteLine("Stored; licence in force: " & If(stored Is Nothing, "none", BitConverter.ToString(stored)))
+            Case "deny"
+                Console.WriteLine("Denied: " & ActivationHelper.ShowFirstMessageDenied().ToString() & " " & ActivationHelper.ShowSecondMessageDenied().ToString())
+            Case "server"
+                TrialLicenseProvider.Policy.AllowRemoteCheck = True
+                TrialLicenseProvider.Policy.ProductEdition = args(1)
+                Console.WriteLine("Checking the licence at " & args(1))
+                PrintStatus()
+            Case "component"
+                LicenseManager.Validate(GetType(LicensedComponent))
+                Console.WriteLine("Component licensed")
+            Case Else
+                Console.WriteLine("Verbs: status, code [six flags 0/1], activate KEY, register KEY, store KEY, deny, server URL, component")
+                Return 2
+        End Select
+        Return 0
+    End Function
+
+    Private Sub PrintStatus()
+        Dim info As LicenseInfo = LicenseController.GetLicense()
+        ' The trial watchers check on the thread pool once this check has let go of its lock.
+        Threading.Thread.Sleep(2000)
+        Console.WriteLine("Status: " & info.Status.ToString() & ", TrialDays: " & info.TrialDays & ", UsageCount: " & info.UsageCount)
+    End Sub
+
+End Module
+
+''' <summary>
+''' A component that asks the licence provider for its licence, the .NET way.
+''' </summary>
+<LicenseProvider(GetType(TrialLicenseProvider))>
+Friend Class LicensedComponent
+End Class
