@@ -16,9 +16,10 @@ Module Program
         AddHandler LicenseController.Revoked, Sub() Console.WriteLine("Event: Revoked")
         AddHandler LicenseController.ConnectionOpened, Sub(id) Console.WriteLine("Event: ConnectionOpened " & id)
         AddHandler LicenseController.ConnectionClosed, Sub(id) Console.WriteLine("Event: ConnectionClosed " & id)
+        Dim info As LicenseInfo = Nothing
         Select Case verb
             Case "status"
-                PrintStatus()
+                info = LicenseController.GetLicense()
             Case "code"
                 If args.Length = 7 Then
                     Console.WriteLine("Code: " & ActivationHelper.ActivateWithFlags(args(1) = "1", args(2) = "1", args(3) = "1", args(4) = "1", args(5) = "1", args(6) = "1"))
@@ -29,7 +30,7 @@ Module Program
                 Console.WriteLine("Activated: " & ActivationHelper.TryActivate(args(1)).ToString())
             Case "register"
                 LicenseController.RegisterLicenseKey(args(1))
-                PrintStatus()
+                info = LicenseController.GetLicense()
             Case "store"
                 LicenseController.ActivateLicenseKey(args(1))
                 Dim stored As Byte() = LicenseController.GetLicenseBytes()
@@ -40,7 +41,7 @@ Module Program
                 TrialLicenseProvider.Policy.AllowRemoteCheck = True
                 TrialLicenseProvider.Policy.ProductEdition = args(1)
                 Console.WriteLine("Checking the licence at " & args(1))
-                PrintStatus()
+                info = LicenseController.GetLicense()
             Case "component"
                 LicenseManager.Validate(GetType(LicensedComponent))
                 Console.WriteLine("Component licensed")
@@ -48,15 +49,12 @@ Module Program
                 Console.WriteLine("Verbs: status, code [six flags 0/1], activate KEY, register KEY, store KEY, deny, server URL, component")
                 Return 2
         End Select
+        ' The trial checks run on the thread pool once a check has let go of its lock: give them
+        ' time before the status is read and the process ends.
+        Threading.Thread.Sleep(2000)
+        If info IsNot Nothing Then Console.WriteLine("Status: " & info.Status.ToString() & ", TrialDays: " & info.TrialDays & ", UsageCount: " & info.UsageCount)
         Return 0
     End Function
-
-    Private Sub PrintStatus()
-        Dim info As LicenseInfo = LicenseController.GetLicense()
-        ' The trial watchers check on the thread pool once this check has let go of its lock.
-        Threading.Thread.Sleep(2000)
-        Console.WriteLine("Status: " & info.Status.ToString() & ", TrialDays: " & info.TrialDays & ", UsageCount: " & info.UsageCount)
-    End Sub
 
 End Module
 
