@@ -131,7 +131,7 @@ Partial Friend Class TrialLicenseProvider
         Return CryptoFactory.ResourceLookup.FromHex(System.Text.Encoding.ASCII.GetBytes(text.Replace(CryptoFactory.ResourceLookup.GetString(462), "")))
     End Function
 
-    Friend Shared Function ToHex(ByVal data As Byte()) As String
+    Private Shared Function ToHex(ByVal data As Byte()) As String
         Return BitConverter.ToString(data).Replace("-", "")
     End Function
 
