@@ -77,6 +77,12 @@ Public Class RuleTests
         Assert.Equal(CInt(Fix(masked / 2147483648.0 * 10)), generator.NextIntBelow(10))
         generator.SeedState(12345)
         Assert.Equal(-5 + CInt(Fix(masked / 2147483648.0 * 10)), generator.NextIntRange(-5, 5))
+        ' A range wider than Int32.MaxValue scales the whole word; this seed draws 2429199452.
+        generator.SeedState(Integer.MaxValue)
+        Assert.Equal(CInt(Integer.MinValue + Fix(2429199452.0 / 4294967296.0 * UInteger.MaxValue)), generator.NextIntRange(Integer.MinValue, Integer.MaxValue))
+        ' A negative seed is taken as its 32 bits.
+        generator.SeedState(-1)
+        Assert.Equal(273327196UI, generator.NextUInt())
 
         Dim bits As New TrialLicenseProvider()
         bits.SeedState(12345)

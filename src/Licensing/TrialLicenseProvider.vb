@@ -71,7 +71,7 @@ Partial Friend Class TrialLicenseProvider
     ''' give equal sequences.
     ''' </summary>
     Friend Sub SeedState(ByVal seed As Integer)
-        _rngStateA = CUInt(seed)
+        _rngStateA = CUInt(seed And &HFFFFFFFFL)
         _rngStateB = SeedB
         _rngStateC = SeedC
         _rngStateD = SeedD
@@ -129,14 +129,13 @@ Partial Friend Class TrialLicenseProvider
         _rngStateB = _rngStateC
         _rngStateC = _rngStateD
 
-        Dim range As Integer = upperBound - lowerBound
+        Dim range As Long = CLng(upperBound) - CLng(lowerBound)
 
-        ' With lowerBound <= upperBound, range is negative only when the difference wraps past
-        ' Int32.MaxValue; that path scales the full 32-bit word by 1/2^32 over the Long
+        ' A range past Int32.MaxValue scales the full 32-bit word by 1/2^32 over the Long
         ' difference.
-        If range < 0 Then
+        If range > Integer.MaxValue Then
             _rngStateD = _rngStateD Xor (_rngStateD >> 19) Xor (t Xor (t >> 8))
-            Return lowerBound + CInt(Fix(UnsignedScale * _rngStateD * (CLng(upperBound) - CLng(lowerBound))))
+            Return CInt(lowerBound + Fix(UnsignedScale * _rngStateD * (CLng(upperBound) - CLng(lowerBound))))
         End If
 
         _rngStateD = _rngStateD Xor (_rngStateD >> 19) Xor (t Xor (t >> 8))
