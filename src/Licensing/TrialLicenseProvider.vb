@@ -131,11 +131,11 @@ Partial Friend Class TrialLicenseProvider
 
         Dim range As Long = CLng(upperBound) - CLng(lowerBound)
 
-        ' A range past Int32.MaxValue scales the full 32-bit word by 1/2^32 over the Long
+        ' A range past Int32.MaxValue scales the full 32-bit word by 1/2^32 over that Long
         ' difference.
         If range > Integer.MaxValue Then
             _rngStateD = _rngStateD Xor (_rngStateD >> 19) Xor (t Xor (t >> 8))
-            Return CInt(lowerBound + Fix(UnsignedScale * _rngStateD * (CLng(upperBound) - CLng(lowerBound))))
+            Return CInt(lowerBound + Fix(UnsignedScale * _rngStateD * range))
         End If
 
         _rngStateD = _rngStateD Xor (_rngStateD >> 19) Xor (t Xor (t >> 8))
