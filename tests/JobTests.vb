@@ -51,6 +51,10 @@ Public Class JobTests
         Assert.Equal({groups(1), groups(3), groups(4), groups(5)}, {flaggedGroups(1), flaggedGroups(3), flaggedGroups(4), flaggedGroups(5)})
         Assert.NotEqual(groups(0), flaggedGroups(0))
         Assert.NotEqual(groups(2), flaggedGroups(2))
+
+        ' A stored licence that is refused still leaves the code to ask for a new one.
+        LicenseController.ActivateLicenseKey("1234-ABCD")
+        Assert.Equal(code, ActivationHelper.ActivateAndGetResult())
     End Sub
 
     <Fact>

@@ -65,11 +65,13 @@ Partial Friend Class TrialLicenseProvider
             Dim sessionID As String = ""
             If data IsNot Nothing OrElse Not decoded Then
                 CurrentKey = data
-                CurrentKeyText = text
+                ' A stored licence or licence data brings no text: the text taken before, such as a
+                ' code that a query is about to hand on, stays.
+                If text <> "" Then CurrentKeyText = text
                 status = LicenseStatus.LicenseFeature.Invalid
                 If decoded AndAlso ValidateOffline(CipherKey, CipherIv, data, Policy, Policy, status, preventMsgOnFail OrElse keyActivation) Then
                     LicenseRuntime.LicenseController._isEvaluated = True
-                    Return New ProductLicense(instance, CurrentKeyText)
+                    Return New ProductLicense(instance, text)
                 End If
                 ' A refused activation leaves the status as it was.
                 If keyActivation Then Return Nothing
