@@ -85,6 +85,9 @@ Public Class RuleTests
         Assert.Equal(273327196UI, generator.NextUInt())
 
         Dim bits As New TrialLicenseProvider()
+        bits.SeedState(1)
+        bits.NextBool()
+        ' Reseeding starts the bits of a new word again.
         bits.SeedState(12345)
         For bit As Integer = 31 To 0 Step -1
             Assert.Equal(((first >> bit) And 1UI) = 0UI, bits.NextBool())

@@ -75,6 +75,7 @@ Partial Friend Class TrialLicenseProvider
         _rngStateB = SeedB
         _rngStateC = SeedC
         _rngStateD = SeedD
+        _bitMask = 1UI
     End Sub
 
     Friend Function NextInt() As Integer
