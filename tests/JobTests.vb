@@ -62,6 +62,7 @@ Public Class JobTests
         Assert.False(ActivationHelper.TryActivate("1234-5678"))
         Assert.False(ActivationHelper.TryActivate("zz"))
         Assert.False(ActivationHelper.TryActivate(""))
+        Assert.False(ActivationHelper.TryActivate("-"))
 
         Assert.False(LicenseController._isLocked)
         Assert.Equal(LicenseStatus.LicenseFeature.Valid, LicenseController.GetLicense().Status)

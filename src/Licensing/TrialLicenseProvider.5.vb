@@ -61,6 +61,8 @@ Partial Friend Class TrialLicenseProvider
                 decoded = False
             End Try
             If data IsNot Nothing AndAlso data.Length = 0 Then data = Nothing
+            ' A given key that holds no bytes is refused as undecodable.
+            If data Is Nothing AndAlso text <> "" Then decoded = False
 
             Dim sessionID As String = ""
             If data IsNot Nothing OrElse Not decoded Then
