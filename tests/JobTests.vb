@@ -20,7 +20,7 @@ Public Class JobTests
 
         Assert.Contains("Event: Initialized", first.Out)
         Assert.Contains("Event: Validated", first.Out)
-        Assert.Contains("Status: Valid, TrialDays: 0, UsageCount: 1", first.Out)
+        Assert.Contains("Status: Valid, TrialDays: 1, UsageCount: 1", first.Out)
         Assert.Contains("UsageCount: 2", second.Out)
     End Sub
 

@@ -38,9 +38,9 @@ Partial Friend Class TrialLicenseProvider
                     If DateTime.Now.CompareTo(_state.StartDate) > 0 Then _state.TrialDays += Math.Abs(DateTime.Now.Subtract(_state.StartDate).Days)
                     today = New DateTime(DateTime.Now.Year, DateTime.Now.Month, DateTime.Now.Day)
                     _state.StartDate = today
-                    LicenseRuntime.LicenseController.GetLicense().SetTrialDays(_state.TrialDays)
                     TrialLicenseProvider.SaveState(_state, _ownerType, True, Nothing)
                 End If
+                LicenseRuntime.LicenseController.GetLicense().SetTrialDays(_state.TrialDays)
                 If _state.TrialDays > _policy.TrialLengthDays Then
                     If Not _hasCounted Then
                         Counter.UseCount += 1
