@@ -60,6 +60,7 @@ Public Class JobTests
     <Fact>
     Public Sub ActivateIsRefusedByTheDeviceAndLeavesTheStatus()
         Assert.False(ActivationHelper.TryActivate("1234-5678"))
+        Assert.Null(LicenseController.GetLicenseBytes())
         Assert.False(ActivationHelper.TryActivate("zz"))
         Assert.False(ActivationHelper.TryActivate(""))
         Assert.False(ActivationHelper.TryActivate("-"))

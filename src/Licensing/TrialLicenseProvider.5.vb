@@ -66,16 +66,16 @@ Partial Friend Class TrialLicenseProvider
 
             Dim sessionID As String = ""
             If data IsNot Nothing OrElse Not decoded Then
-                CurrentKey = data
                 ' A stored licence or licence data brings no text: the text taken before, such as a
                 ' code that a query is about to hand on, stays.
                 If text <> "" Then CurrentKeyText = text
                 status = LicenseStatus.LicenseFeature.Invalid
                 If decoded AndAlso ValidateOffline(CipherKey, CipherIv, data, Policy, Policy, status, preventMsgOnFail OrElse keyActivation) Then
+                    CurrentKey = data
                     LicenseRuntime.LicenseController._isEvaluated = True
                     Return New ProductLicense(instance, text)
                 End If
-                ' A refused activation leaves the status as it was.
+                ' A refused activation leaves the status and the licence in force as they were.
                 If keyActivation Then Return Nothing
             ElseIf Policy.AllowRemoteCheck Then
                 If ValidateOnline(CipherKey, CipherIv, Policy, Policy, status, preventMsgOnFail, sdkFlagEnableHeartBeatImmediately, sessionID, SecurityMode.None, Nothing) Then
