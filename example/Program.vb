@@ -17,6 +17,7 @@ Module Program
         AddHandler LicenseController.ConnectionOpened, Sub(id) Console.WriteLine("Event: ConnectionOpened " & id)
         AddHandler LicenseController.ConnectionClosed, Sub(id) Console.WriteLine("Event: ConnectionClosed " & id)
         Dim info As LicenseInfo = Nothing
+        If args.Length < 2 AndAlso Array.IndexOf({"activate", "register", "store", "server"}, verb) >= 0 Then verb = "help"
         Select Case verb
             Case "status"
                 info = LicenseController.GetLicense()

@@ -64,6 +64,7 @@ Public Class JobTests
         Assert.False(ActivationHelper.TryActivate("zz"))
         Assert.False(ActivationHelper.TryActivate(""))
         Assert.False(ActivationHelper.TryActivate("-"))
+        Assert.Equal(2, RunExample("activate").Code)
 
         Assert.False(LicenseController._isLocked)
         Assert.Equal(LicenseStatus.LicenseFeature.Valid, LicenseController.GetLicense().Status)
