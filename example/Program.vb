@@ -33,7 +33,12 @@ Module Program
                 LicenseController.RegisterLicenseKey(args(1))
                 info = LicenseController.GetLicense()
             Case "store"
-                LicenseController.ActivateLicenseKey(args(1))
+                Try
+                    LicenseController.ActivateLicenseKey(args(1))
+                Catch ex As FormatException
+                    Console.WriteLine("Not a key: " & args(1))
+                    Return 2
+                End Try
                 Dim stored As Byte() = LicenseController.GetLicenseBytes()
                 Console.WriteLine("Stored; licence in force: " & If(stored Is Nothing, "none", BitConverter.ToString(stored)))
             Case "deny"

@@ -80,6 +80,7 @@ Public Class JobTests
 
     <Fact>
     Public Sub StoreWritesTheKeyFilesAndTheNextRunRefusesTheStoredKey()
+        Assert.Equal(2, RunExample("store", "1234-ABCX").Code)
         Assert.Equal(0, RunExample("store", "1234-ABCD").Code)
 
         Dim name As String = TrialLicenseProvider.ResolveStorageName(CryptoFactory.ResourceLookup.GetString(806))
