@@ -222,7 +222,7 @@ Partial Friend Class TrialLicenseProvider
     Friend Class PollingHost
         Friend Shared PollTimer As System.Threading.Timer
         Friend Shared Sub OnPoll(ByVal state As Object)
-            If Not _exitHandled Then Return
+            If Not _initializedHandled Then Return
             PollTimer.Dispose()
             Dim worker As New BackgroundWorker
             AddHandler worker.DoWork, AddressOf OnBackgroundWork

@@ -30,7 +30,7 @@ Partial Friend Class TrialLicenseProvider
     Private Shared _licenseChecked As Boolean
     Private Shared _pollingStarted As Boolean
     Private Shared _syncLock As New Object
-    Private Shared _exitHandled As Boolean
+    Private Shared _initializedHandled As Boolean
     Friend Shared _timerEnabled As Boolean
     Friend Shared _timerDueTime As Integer
     Private Shared _defaultContact As String
@@ -587,21 +587,21 @@ Partial Friend Class TrialLicenseProvider
     Friend Shared Sub EnsureLicense(onclosing As Boolean)
         If Not _licenseChecked OrElse onclosing Then
             _licenseChecked = True
-            Dim testing = ""
+            Dim licenseFolder = ""
             Dim time_to_initialize = False
-            Dim license2 As TrialLicenseProvider.LicenseDateState = Nothing
+            Dim state As TrialLicenseProvider.LicenseDateState = Nothing
 
             Try
-                testing = GetLicensePath(False)
-                LoadLicenseState(license2, Nothing, testing)
+                licenseFolder = GetLicensePath(False)
+                LoadLicenseState(state, Nothing, licenseFolder)
 
                 ' All three loads fill the same state object, in this order.
-                LoadLicenseState(license2, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), testing)
+                LoadLicenseState(state, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), licenseFolder)
 
-                LoadLicenseState(license2, Nothing, testing)
+                LoadLicenseState(state, Nothing, licenseFolder)
 
-                If Not onclosing AndAlso license2 IsNot Nothing AndAlso license2.Company IsNot Nothing AndAlso license2.Company.Length > 0 Then
-                    Dim company As String = license2.Company
+                If Not onclosing AndAlso state IsNot Nothing AndAlso state.Company IsNot Nothing AndAlso state.Company.Length > 0 Then
+                    Dim company As String = state.Company
                     Dim separators() As Char = New Char(0) {}
                     separators(0) = "\"c
                     ' Company must split into at least three backslash-separated parts; fewer
@@ -611,7 +611,7 @@ Partial Friend Class TrialLicenseProvider
                     CachedLicenseKey = spliter(0).Trim()
                     CachedLicenseKeyAlt = spliter(1).Trim()
                     _productEdition = spliter(2).Trim()
-                    _productContact = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(license2.Email))
+                    _productContact = System.Text.Encoding.Unicode.GetString(Convert.FromBase64String(state.Email))
                     time_to_initialize = True
                 End If
             Catch
@@ -638,12 +638,12 @@ Partial Friend Class TrialLicenseProvider
 
                 End If
 
-                If license2 Is Nothing Then license2 = New TrialLicenseProvider.LicenseDateState()
+                If state Is Nothing Then state = New TrialLicenseProvider.LicenseDateState()
                 ' Reload splits Company on backslashes, so this joined form has to keep that shape
                 ' for the values to be read back next time.
-                license2.Company = CachedLicenseKey & CryptoFactory.ResourceLookup.GetString(686) & CachedLicenseKeyAlt & CryptoFactory.ResourceLookup.GetString(686) & _productEdition
-                license2.Email = Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(_productContact))
-                SaveState(license2, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), False, testing)
+                state.Company = CachedLicenseKey & CryptoFactory.ResourceLookup.GetString(686) & CachedLicenseKeyAlt & CryptoFactory.ResourceLookup.GetString(686) & _productEdition
+                state.Email = Convert.ToBase64String(System.Text.Encoding.Unicode.GetBytes(_productContact))
+                SaveState(state, Type.GetTypeFromHandle(TokenTables.TypeHandles.GetHandle(33554452)), False, licenseFolder)
             End If
 
             ' The lock keeps concurrent callers from starting polling twice.
@@ -655,7 +655,7 @@ Partial Friend Class TrialLicenseProvider
                         _pollingStarted = True
                         ' Polls every 500 ms, starting after 500 ms.
                         TrialLicenseProvider.PollingHost.PollTimer = New System.Threading.Timer(New System.Threading.TimerCallback(AddressOf TrialLicenseProvider.PollingHost.OnPoll), Nothing, 500, 500)
-                        AddHandler LicenseRuntime.LicenseController.Initialized, AddressOf OnPollTick
+                        AddHandler LicenseRuntime.LicenseController.Initialized, AddressOf OnInitialized
                     End If
 
                 End If
@@ -664,13 +664,13 @@ Partial Friend Class TrialLicenseProvider
         End If
     End Sub
 
-    Private Shared Sub OnPollTick()
+    Private Shared Sub OnInitialized()
         ' Unsubscribes itself on the first call only; later calls do nothing.
-        If Not _exitHandled Then
-            _exitHandled = True
+        If Not _initializedHandled Then
+            _initializedHandled = True
 
             Try
-                RemoveHandler LicenseRuntime.LicenseController.Initialized, AddressOf OnPollTick
+                RemoveHandler LicenseRuntime.LicenseController.Initialized, AddressOf OnInitialized
             Catch
             End Try
         End If
