@@ -62,11 +62,11 @@ Friend Class ActivationHelper
         SyncLock TrialLicenseProvider.SyncRoot
 
             Dim mainL As New TrialLicenseProvider
-            Dim licenseContext As Object = mainL.Validate(Nothing, GetType(LicenseController), Nothing, True, False, False, True, licenseKey, "", Nothing, False, False, False)
+            Dim license As Object = mainL.Validate(Nothing, GetType(LicenseController), Nothing, True, False, False, True, licenseKey, "", Nothing, False, False, False)
 
             ' Only a non-null Validate result counts as success. A null result returns False and
             ' leaves the status untouched.
-            If licenseContext IsNot Nothing Then
+            If license IsNot Nothing Then
                 LicenseController.GetLicense().SetStatus(LicenseStatus.LicenseFeature.KeyActivation)
                 LicenseController.GetLicense().RefreshStatus(LicenseStatus.LicenseFeature.KeyActivation)
                 LicenseController.GetLicense().ApplyStatus(LicenseStatus.LicenseFeature.KeyActivation)

@@ -85,7 +85,7 @@ Friend Class LicenseController
     ''' When flag 84 is set, everything is skipped, including the Validated step.
     ''' </summary>
     Friend Shared Sub RunStartupHooks()
-        If CryptoFactory.ResourceLookup.CheckFlag(84) = True Then
+        If CryptoFactory.ResourceLookup.CheckFlag(84) Then
             Return
         End If
 
@@ -98,8 +98,8 @@ Friend Class LicenseController
             RaiseEvent Initialized()
 
 
-            Dim en As String = CryptoFactory.ResourceLookup.GetString(10208)
-            Dim uri As String = CryptoFactory.ResourceLookup.GetString(10288)
+            Dim attributeName As String = CryptoFactory.ResourceLookup.GetString(10208)
+            Dim feature As String = CryptoFactory.ResourceLookup.GetString(10288)
 
             ' Any exception ends the scan silently. Later hooks do not run and _isScanned stays
             ' True.
@@ -112,23 +112,23 @@ Friend Class LicenseController
                 For Each ty In GetType(LicenseController).Assembly.GetTypes()
                     Dim attributes As Object() = ty.GetCustomAttributes(False)
 
-                    Dim mr As Boolean = False
+                    Dim marked As Boolean = False
 
                     For i = 0 To attributes.Length - 1
 
-                        If attributes(i).[GetType]().FullName = en AndAlso DirectCast(attributes(i), ObfuscationAttribute).Feature = uri Then
-                            mr = True
+                        If attributes(i).[GetType]().FullName = attributeName AndAlso DirectCast(attributes(i), ObfuscationAttribute).Feature = feature Then
+                            marked = True
                             Exit For
                         End If
                     Next
 
-                    If mr Then
+                    If marked Then
                         For Each mi As MethodInfo In ty.GetMethods()
                             attributes = mi.GetCustomAttributes(False)
 
                             For i = 0 To attributes.Length - 1
 
-                                If attributes(i).[GetType]().FullName = en AndAlso DirectCast(attributes(i), ObfuscationAttribute).Feature = uri Then
+                                If attributes(i).[GetType]().FullName = attributeName AndAlso DirectCast(attributes(i), ObfuscationAttribute).Feature = feature Then
                                     mi.Invoke(Nothing, New Object(-1) {})
                                 End If
                             Next
@@ -222,29 +222,29 @@ Friend Class LicenseController
         Catch
         End Try
 
-        Dim tempPath As String = TrialLicenseProvider.ResolveStorageName(CryptoFactory.ResourceLookup.GetString(806))
-        Dim StoragePath As String
-        Dim intialPath As String
-        Dim directorytoDelete As String
+        Dim storageName As String = TrialLicenseProvider.ResolveStorageName(CryptoFactory.ResourceLookup.GetString(806))
+        Dim keyPath As String
+        Dim textPath As String
+        Dim fallbackPath As String
 
         Try
-            StoragePath = TrialLicenseProvider.GetPrimaryPath(tempPath)
-            TrialLicenseProvider.WriteKey(StoragePath, [key])
+            keyPath = TrialLicenseProvider.GetPrimaryPath(storageName)
+            TrialLicenseProvider.WriteKey(keyPath, [key])
             If (licenseText IsNot Nothing) Then
-                intialPath = TrialLicenseProvider.GetTextPath(tempPath)
+                textPath = TrialLicenseProvider.GetTextPath(storageName)
                 ' Two lines: the readable key, then the Base64 of the transformed bytes. Licence
                 ' data passes Nothing, so no text file is written.
                 Dim arrLic(0 To 1) As String
                 arrLic(0) = licenseText
                 arrLic(1) = Convert.ToBase64String(CryptoFactory.ResourceLookup.Transform([key]))
-                File.WriteAllLines(intialPath, arrLic)
+                File.WriteAllLines(textPath, arrLic)
             End If
         Catch ex As Exception
             ' Reached if either the key write or the text write fails, so the key can end up in
             ' both places. A fallback failure is swallowed and the caller gets no exception.
             Try
-                directorytoDelete = TrialLicenseProvider.GetFallbackPath(tempPath)
-                TrialLicenseProvider.WriteKey(directorytoDelete, [key])
+                fallbackPath = TrialLicenseProvider.GetFallbackPath(storageName)
+                TrialLicenseProvider.WriteKey(fallbackPath, [key])
             Catch
 
             End Try
@@ -254,7 +254,7 @@ Friend Class LicenseController
     End Sub
 
     Public Shared Function GetLicenseBytes() As Byte()
-        Return (TrialLicenseProvider.CurrentKey)
+        Return TrialLicenseProvider.CurrentKey
     End Function
 
     ''' <summary>
