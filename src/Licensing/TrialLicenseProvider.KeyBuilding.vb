@@ -14,42 +14,42 @@ Namespace Licensing
         ''' Returns the requested assembly attribute, the version or the assembly name as text. It
         ''' returns an empty string for any type not listed and for any failure.
         ''' </summary>
-        Private Function GetAssemblyAttributeValue(ByVal assembly1 As System.Reflection.Assembly, ByVal type1 As Type) As String
+        Private Function GetAssemblyAttributeValue(ByVal assembly As System.Reflection.Assembly, ByVal valueType As Type) As String
             Try
-                If (type1 Is GetType(System.Reflection.AssemblyCompanyAttribute)) Then
+                If (valueType Is GetType(System.Reflection.AssemblyCompanyAttribute)) Then
                     ' Indexing the first element throws when the attribute is absent. The catch
                     ' below turns that into an empty string.
-                    Dim rAtt As System.Reflection.AssemblyCompanyAttribute = CType(assembly1.GetCustomAttributes(type1, False)(0), System.Reflection.AssemblyCompanyAttribute)
+                    Dim rAtt As System.Reflection.AssemblyCompanyAttribute = CType(assembly.GetCustomAttributes(valueType, False)(0), System.Reflection.AssemblyCompanyAttribute)
                     Return rAtt.Company.ToString()
                 End If
-                If (type1 Is GetType(System.Reflection.AssemblyCopyrightAttribute)) Then
-                    Dim rAtt As System.Reflection.AssemblyCopyrightAttribute = CType(assembly1.GetCustomAttributes(type1, False)(0), System.Reflection.AssemblyCopyrightAttribute)
+                If (valueType Is GetType(System.Reflection.AssemblyCopyrightAttribute)) Then
+                    Dim rAtt As System.Reflection.AssemblyCopyrightAttribute = CType(assembly.GetCustomAttributes(valueType, False)(0), System.Reflection.AssemblyCopyrightAttribute)
                     Return rAtt.Copyright.ToString()
                 End If
-                If (type1 Is GetType(System.Reflection.AssemblyDescriptionAttribute)) Then
-                    Dim rAtt As System.Reflection.AssemblyDescriptionAttribute = CType(assembly1.GetCustomAttributes(type1, False)(0), System.Reflection.AssemblyDescriptionAttribute)
+                If (valueType Is GetType(System.Reflection.AssemblyDescriptionAttribute)) Then
+                    Dim rAtt As System.Reflection.AssemblyDescriptionAttribute = CType(assembly.GetCustomAttributes(valueType, False)(0), System.Reflection.AssemblyDescriptionAttribute)
                     Return rAtt.Description.ToString()
                 End If
-                If (type1 Is GetType(System.Reflection.AssemblyProductAttribute)) Then
-                    Dim rAtt As System.Reflection.AssemblyProductAttribute = CType(assembly1.GetCustomAttributes(type1, False)(0), System.Reflection.AssemblyProductAttribute)
+                If (valueType Is GetType(System.Reflection.AssemblyProductAttribute)) Then
+                    Dim rAtt As System.Reflection.AssemblyProductAttribute = CType(assembly.GetCustomAttributes(valueType, False)(0), System.Reflection.AssemblyProductAttribute)
                     Return rAtt.Product.ToString()
                 End If
-                If (type1 Is GetType(System.Reflection.AssemblyTitleAttribute)) Then
-                    Dim rAtt As System.Reflection.AssemblyTitleAttribute = CType(assembly1.GetCustomAttributes(type1, False)(0), System.Reflection.AssemblyTitleAttribute)
+                If (valueType Is GetType(System.Reflection.AssemblyTitleAttribute)) Then
+                    Dim rAtt As System.Reflection.AssemblyTitleAttribute = CType(assembly.GetCustomAttributes(valueType, False)(0), System.Reflection.AssemblyTitleAttribute)
                     Return rAtt.Title.ToString()
                 End If
-                If (type1 Is GetType(System.Reflection.AssemblyTrademarkAttribute)) Then
-                    Dim rAtt As System.Reflection.AssemblyTrademarkAttribute = CType(assembly1.GetCustomAttributes(type1, False)(0), System.Reflection.AssemblyTrademarkAttribute)
+                If (valueType Is GetType(System.Reflection.AssemblyTrademarkAttribute)) Then
+                    Dim rAtt As System.Reflection.AssemblyTrademarkAttribute = CType(assembly.GetCustomAttributes(valueType, False)(0), System.Reflection.AssemblyTrademarkAttribute)
                     Return rAtt.Trademark.ToString()
                 End If
                 ' System.Version and AssemblyName are not attributes; they select values from the
                 ' assembly name instead.
-                If (type1 Is GetType(System.Version)) Then
-                    Dim version As System.Version = assembly1.GetName().Version
+                If (valueType Is GetType(System.Version)) Then
+                    Dim version As System.Version = assembly.GetName().Version
                     Return version.ToString().Replace(CryptoFactory.ResourceLookup.GetString(1966), "").Replace(CryptoFactory.ResourceLookup.GetString(1974), "")
                 End If
-                If (type1 Is GetType(System.Reflection.AssemblyName)) Then
-                    Return assembly1.GetName().Name
+                If (valueType Is GetType(System.Reflection.AssemblyName)) Then
+                    Return assembly.GetName().Name
                 End If
             Catch
                 Return ""
@@ -168,8 +168,8 @@ Namespace Licensing
         ''' Uri.LocalPath leaves out the fragment, so appending it keeps any text after a '#' in the
         ''' path.
         ''' </summary>
-        Friend Shared Function ToLocalPath(ByVal encodedCodeBase2 As String) As String
-            Dim url As Uri = New Uri(encodedCodeBase2)
+        Friend Shared Function ToLocalPath(ByVal codeBase As String) As String
+            Dim url As Uri = New Uri(codeBase)
             Return url.LocalPath & url.Fragment
         End Function
 
@@ -199,8 +199,6 @@ Namespace Licensing
                 End If
 
                 If i0 Then
-                    Dim startTime As Date = Date.Now
-                    Dim s As Boolean = Date.Now > startTime
                     Dim s2 As Byte() = CryptoFactory.ResourceLookup.ComputeHash(System.Text.Encoding.Unicode.GetBytes(GetSeed1()))
                     result &= s2(3).ToString(CryptoFactory.ResourceLookup.GetString(2128))
                     result &= s2(11).ToString(CryptoFactory.ResourceLookup.GetString(2128)) & CryptoFactory.ResourceLookup.GetString(462)
