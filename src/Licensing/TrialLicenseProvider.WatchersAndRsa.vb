@@ -203,15 +203,14 @@ Partial Friend Class TrialLicenseProvider
             Dim sr As New System.IO.StringReader(xmlString)
             Dim xr As New XmlTextReader(sr)
             xr.DtdProcessing = DtdProcessing.Prohibit
-            Dim p As BigNumber = Nothing
-            PrimeP = p
-            PrimeQ = p
-            ExponentP = p
-            ExponentQ = p
-            Coefficient = p
-            PrivateExponent = p
-            Modulus = p
-            Exponent = p
+            PrimeP = Nothing
+            PrimeQ = Nothing
+            ExponentP = Nothing
+            ExponentQ = Nothing
+            Coefficient = Nothing
+            PrivateExponent = Nothing
+            Modulus = Nothing
+            Exponent = Nothing
             Dim name As String
             While xr.MoveToContent() <> XmlNodeType.None
                 If xr.NodeType <> XmlNodeType.Element Then
@@ -338,15 +337,14 @@ Partial Friend Class TrialLicenseProvider
             End Set
         End Property
         Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-            Dim n As BigNumber = Nothing
-            Modulus = n
-            Exponent = n
-            PrimeP = n
-            PrimeQ = n
-            ExponentP = n
-            ExponentQ = n
-            Coefficient = n
-            PrivateExponent = n
+            Modulus = Nothing
+            Exponent = Nothing
+            PrimeP = Nothing
+            PrimeQ = Nothing
+            ExponentP = Nothing
+            ExponentQ = Nothing
+            Coefficient = Nothing
+            PrivateExponent = Nothing
         End Sub
         Private Function BytesEqual(ByVal array1() As Byte, ByVal a1_offset As Integer, ByVal array2() As Byte, ByVal a2_offset As Integer, ByVal count As Integer) As Boolean
             For i As Integer = 0 To count - 1
@@ -376,8 +374,7 @@ Partial Friend Class TrialLicenseProvider
             End If
             Dim base64 As String = reader.ReadString()
             Dim p() As Byte = Convert.FromBase64String(base64)
-            Dim a As New BigNumber(p)
-            value = a
+            value = New BigNumber(p)
             Return True
         End Function
     End Class
